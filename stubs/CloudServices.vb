@@ -83,16 +83,15 @@ Namespace CloudServices
             Return {txtFileName.Text, txtMetadata.Text, cboHID.Text, ok.ToString()}
         End Function
 
-        ''' <summary>A modal form with the content above an OK button (btnOK) and Cancel (btnCancel).</summary>
+        ''' <summary>A modal form with the content above an OK button (btnOK) and Cancel (btnCancel); the caller reads the content afterwards.</summary>
         Private Shared Function Show(owner As IWin32Window, title As String, buttonText As String, content As Control) As DialogResult
-            Using form As New Form With {.Text = title, .Width = 360, .Height = 300, .StartPosition = FormStartPosition.CenterParent}
-                Dim btnOK As New Button With {.Name = "btnOK", .Text = buttonText, .DialogResult = DialogResult.OK, .Dock = DockStyle.Bottom}
-                Dim btnCancel As New Button With {.Name = "btnCancel", .Text = "Abbrechen", .DialogResult = DialogResult.Cancel, .Dock = DockStyle.Bottom}
-                form.Controls.AddRange({content, btnOK, btnCancel})
-                form.AcceptButton = btnOK
-                form.CancelButton = btnCancel
-                Return form.ShowDialog(owner)
-            End Using
+            Dim form As New Form With {.Text = title, .Width = 360, .Height = 300, .StartPosition = FormStartPosition.CenterParent}
+            Dim btnOK As New Button With {.Name = "btnOK", .Text = buttonText, .DialogResult = DialogResult.OK, .Dock = DockStyle.Bottom}
+            Dim btnCancel As New Button With {.Name = "btnCancel", .Text = "Abbrechen", .DialogResult = DialogResult.Cancel, .Dock = DockStyle.Bottom}
+            form.Controls.AddRange({content, btnOK, btnCancel})
+            form.AcceptButton = btnOK
+            form.CancelButton = btnCancel
+            Return form.ShowDialog(owner)
         End Function
 
         Private Class DocumentItem
