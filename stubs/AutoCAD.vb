@@ -285,18 +285,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Value = handleValue
         End Sub
 
-        Public ReadOnly Property IsNull As Boolean
-            Get
-                Return Db Is Nothing
-            End Get
-        End Property
-
-        Public ReadOnly Property Handle As Handle
-            Get
-                Return New Handle(Value)
-            End Get
-        End Property
-
         ''' <summary>The object, or Nothing where the id is null or the object is erased.</summary>
         Friend Function Target() As DBObject
             Dim obj As DBObject = Nothing
@@ -644,10 +632,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Function GetPoint2dAt(index As Integer) As Point2d
             Return vertices(index)
-        End Function
-
-        Public Function GetBulgeAt(index As Integer) As Double
-            Return bulges(index)
         End Function
 
         ''' <summary>The extents of the vertices; arcs that bulge out past them are not followed.</summary>

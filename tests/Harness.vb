@@ -33,6 +33,7 @@ Public Class Harness
     Public ReadOnly Data As New ISHSqlServerDS
     Public ReadOnly Host As New Form
     Public ReadOnly Control As New UC_RedliningTree With {.Dock = DockStyle.Fill}
+    Private layers As Integer
 
     Public Sub New()
         Directory.CreateDirectory(CloudFolder)
@@ -48,6 +49,12 @@ Public Class Harness
         CloudServices.CloudServices.CurrentUser = New CloudServices.CloudUser With {.URL = CloudFolder, .UserName = "test"}
         Host.Controls.Add(Control)
         Host.Show()
+        SetSetting("us_TemplateFolder", Folder)
+    End Sub
+
+    ''' <summary>Sets one of the control's settings, as its checkbox's binding reaches them.</summary>
+    Public Sub SetSetting(name As String, value As Object)
+        CType(Control.Controls("chk_ZoomOnSelect").DataBindings(0).DataSource, System.Configuration.ApplicationSettingsBase)(name) = value
     End Sub
 
     Public Function Init() As Boolean
@@ -66,7 +73,8 @@ Public Class Harness
         Dim xml As New MemoryStream
         Call New XmlSerializer(GetType(List(Of T))).Serialize(xml, items)
         DBLayer.InsertUpdateLayer(Data, uid, header, If(dwg, DrawingFile), "", name, xml.ToArray(), "OPEN", 0,
-                                  GetType(T) Is GetType(MarkupChange), False, GetType(T) Is GetType(MarkupNewItem), "", 1)
+                                  GetType(T) Is GetType(MarkupChange), False, GetType(T) Is GetType(MarkupNewItem), "", layers)
+        layers += 1
         Return uid
     End Function
 

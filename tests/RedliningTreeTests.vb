@@ -16,7 +16,9 @@ Public Class RedliningTreeTests
         Return New List(Of ISHGBase) From {
             New ISHGPolyLine With {.Points = New List(Of ISHPoint) From {Pt(0, 0), Pt(3, 0), Pt(3, 4)}, .Closed = True, .Filled = True},
             New ISHGCircle With {.X = 10, .Y = 20, .Radius = 1},
-            New ISHGText With {.X = 5, .Y = 5, .Text = "Hallo", .CadHeight = 2.5, .Scaled = True}}
+            New ISHGText With {.X = 5, .Y = 5, .Text = "Hallo", .CadHeight = 2.5, .Scaled = True},
+            New ISHGIcon With {.BlockName = "VALVE", .X = 30, .Y = 30},
+            New ISHGIcon With {.BlockName = "NONE", .X = 40, .Y = 40}}
     End Function
 
     ''' <summary>Block 1A0 to (110,50) turned by 90°, its attribute NR to V-2, circle 1B0 deleted.</summary>
@@ -27,12 +29,12 @@ Public Class RedliningTreeTests
             New MarkupChange With {.GraphObject = New ISHGCircle With {.AcadHandle = "1B0"}, .IsDeleted = True}}
     End Function
 
-    ''' <summary>A PUMP of the template drawing at (200,100) on layer EQUIP, its ID P-1.</summary>
-    Private Shared Function NewItems(h As Harness) As List(Of MarkupNewItem)
+    ''' <summary>A PUMP of the template drawing (in us_TemplateFolder) at (200,100) on layer EQUIP, its ID P-1.</summary>
+    Private Shared Function NewItems() As List(Of MarkupNewItem)
         Dim fields As New ISHGraphNode
         fields.ThemeFieldValColl("ID") = "P-1"
         Return New List(Of MarkupNewItem) From {New MarkupNewItem With {
-            .SourceDWG = h.TemplateFile, .Definition = New MarkupItemDefinition With {.Extents = {Pt(-3, -3), Pt(3, 3)}},
+            .SourceDWG = "template.dwg", .Definition = New MarkupItemDefinition With {.Extents = {Pt(-3, -3), Pt(3, 3)}},
             .GraphObject = New ISHGGroupInstance With {.BlockName = "PUMP", .AcadLayer = "EQUIP", .X = 200, .Y = 100, .AttachedObjects = fields,
                 .Attributes = New List(Of ISHGAttribute) From {New ISHGAttribute With {.AcadTag = "ID", .Y = -6, .TextHeight = 2}}}}}
     End Function
@@ -42,7 +44,7 @@ Public Class RedliningTreeTests
         Dim uid As Guid = h.AddHeader("Plan A")
         h.AddLayer(uid, "Markierungen", Markups())
         h.AddLayer(uid, "Änderungen", Changes())
-        h.AddLayer(uid, "Neu", NewItems(h))
+        h.AddLayer(uid, "Neu", NewItems())
         Assert.True(h.Init())
         Return uid
     End Function
@@ -61,7 +63,7 @@ Public Class RedliningTreeTests
             Setup(h)
             Dim header As TreeNode = h.Tree.Nodes(0)
             Assert.Equal("Plan A (OPEN)", header.Text)
-            Assert.Equal({3, 3, 1}, header.Nodes.Cast(Of TreeNode).Select(Function(n) n.Nodes.Count))
+            Assert.Equal({5, 3, 1}, header.Nodes.Cast(Of TreeNode).Select(Function(n) n.Nodes.Count))
             Assert.IsType(Of MarkupElementChangeNode)(header.Nodes(1).Nodes(0))
             Assert.IsType(Of MarkupElementNewItemNode)(header.Nodes(2).Nodes(0))
         End Using
@@ -85,7 +87,7 @@ Public Class RedliningTreeTests
             h.AddLayer(h.AddHeader("Plan B"), "Markierungen", Markups())
             h.Click("cmdReload")
             Assert.Equal("Plan B (OPEN)", h.Tree.Nodes(0).Text)
-            Assert.Equal(3, h.Tree.Nodes(0).Nodes(0).Nodes.Count)
+            Assert.Equal(5, h.Tree.Nodes(0).Nodes(0).Nodes.Count)
         End Using
     End Sub
 
@@ -129,7 +131,7 @@ Public Class RedliningTreeTests
             h.Menu("Alle Markierungen anzeigen", 0, 0)
             Harness.Read(Function(ta)
                              Dim drawn = Harness.OnLayer(ta, "RKVViewMarkup_")
-                             Assert.Equal({"Polyline", "Hatch", "Circle", "DBText"}, drawn.Select(Function(o) o.GetType().Name))
+                             Assert.Equal({"Polyline", "Hatch", "Circle", "DBText", "BlockReference"}, drawn.Select(Function(o) o.GetType().Name))
                              Assert.Equal(3, CType(drawn(0), Polyline).NumberOfVertices)
                              Assert.Equal("SOLID", CType(drawn(1), Hatch).PatternName)
                              Assert.Equal(20, CType(drawn(2), Circle).Center.Y)
@@ -157,6 +159,7 @@ Public Class RedliningTreeTests
     Public Sub Zoom_ComputesTheWindowOnTheModelLayout()
         Using h As New Harness
             Setup(h)
+            h.SetSetting("us_MinZoomSize", 10.0)
             h.Menu("Zoom auf Markierung", 0, 0, 1)
             Assert.Equal({5.0, 15.0, 0.0}, Harness.Zoom().ZoomMin)
             Assert.Equal({15.0, 25.0, 0.0}, Harness.Zoom().ZoomMax)
@@ -358,13 +361,22 @@ Public Class RedliningTreeTests
     End Sub
 
     <Fact>
-    Public Sub MissingDrawingFile_AnsweredNo_DrawsNothing()
+    Public Sub MarkupOfAnotherDrawing_MissingAnsweredNoDrawsNothing_ExistingAnsweredYesIsOpened()
         Using h As New Harness
-            h.AddLayer(h.AddHeader("Plan A"), "Markierungen", Markups(), Path.Combine(h.Folder, "fehlt.dwg"))
+            Dim other As String = Path.Combine(h.Folder, "other.dwg")
+            File.WriteAllText(other, "<drawing/>")
+            Dim uid As Guid = h.AddHeader("Plan A")
+            h.AddLayer(uid, "Fehlt", Markups(), Path.Combine(h.Folder, "fehlt.dwg"))
+            h.AddLayer(uid, "Andere", Markups(), other)
             Assert.True(h.Init())
             Dim seen = Harness.Answering(Sub() h.Menu("Alle Markierungen anzeigen", 0, 0), Harness.Press(DialogResult.No))
             Assert.Contains("Zeichnung nicht gefunden", Assert.Single(seen))
             Assert.Null(Harness.Read(Function(ta) Layer(ta, "RKVViewMarkup_")))
+
+            seen = Harness.Answering(Sub() h.Menu("Markierung zeichnen", 0, 1, 1), Harness.Press(DialogResult.Yes))
+            Assert.Contains("Zeichnung öffnen?", Assert.Single(seen))
+            Assert.Equal(other, Harness.Doc.Name)
+            Assert.IsType(Of Circle)(Harness.Read(Function(ta) Harness.OnLayer(ta, "RKVViewMarkup_").Single()))
         End Using
     End Sub
 End Class

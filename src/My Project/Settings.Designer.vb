@@ -29,7 +29,7 @@ Namespace My
         End Property
 
         <Global.System.Configuration.UserScopedSettingAttribute(),
-         Global.System.Configuration.DefaultSettingValueAttribute("10")>
+         Global.System.Configuration.DefaultSettingValueAttribute("0")>
         Public Property us_MinZoomSize() As Double
             Get
                 Return CType(Me("us_MinZoomSize"), Double)
