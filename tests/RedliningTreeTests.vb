@@ -361,6 +361,18 @@ Public Class RedliningTreeTests
     End Sub
 
     <Fact>
+    Public Sub CloudUnreachable_UploadAndImportSaySo_AndChangeNothing()
+        Using h As New Harness
+            Dim uid As Guid = Setup(h)
+            Directory.Delete(h.CloudFolder)
+            Assert.Contains("keine Verbindung", Assert.Single(Harness.Answering(Sub() h.Menu("als erledigt markieren und in Cloud bereitstellen", 0))))
+            Assert.Contains("Fehler beim Importieren", Assert.Single(Harness.Answering(Sub() h.Click("cmdSchoCloudDocs"))))
+            Assert.Equal("OPEN", State(h, uid))
+            Assert.Equal(1, h.Tree.Nodes.Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MarkupOfAnotherDrawing_MissingAnsweredNoDrawsNothing_ExistingAnsweredYesIsOpened()
         Using h As New Harness
             Dim other As String = Path.Combine(h.Folder, "other.dwg")
