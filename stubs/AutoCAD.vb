@@ -614,14 +614,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Class Polyline
         Inherits Entity
         Private vertices As New List(Of Point2d)
-        Private bulges As New List(Of Double)
-        Private widths As New List(Of Double())
         Public Property Closed As Boolean
 
+        ''' <summary>Keeps the vertex; bulges and widths are not modeled.</summary>
         Public Sub AddVertexAt(index As Integer, pt As Point2d, bulge As Double, startWidth As Double, endWidth As Double)
             vertices.Insert(index, pt)
-            bulges.Insert(index, bulge)
-            widths.Insert(index, {startWidth, endWidth})
         End Sub
 
         Public ReadOnly Property NumberOfVertices As Integer
@@ -643,14 +640,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Overrides Sub TransformBy(m As Matrix3d)
             vertices = vertices.Select(Function(v) New Point3d(v.X, v.Y, 0).TransformBy(m)).Select(Function(p) New Point2d(p.X, p.Y)).ToList()
-            widths = widths.Select(Function(w) {w(0) * m.ScaleFactor, w(1) * m.ScaleFactor}).ToList()
         End Sub
 
         Friend Overrides Function Copy() As DBObject
             Dim pl As Polyline = CType(MyBase.Copy(), Polyline)
             pl.vertices = New List(Of Point2d)(vertices)
-            pl.bulges = New List(Of Double)(bulges)
-            pl.widths = New List(Of Double())(widths)
             Return pl
         End Function
     End Class
