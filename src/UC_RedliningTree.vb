@@ -230,8 +230,8 @@ Public Class UC_RedliningTree
                             DocLock = Doc.LockDocument
                             Try
                                 ' GetObjectId throws for a handle that is not in the active
-                                ' drawing. The flag then skips selection and extents, so no zoom
-                                ' values are computed from the entity.
+                                ' drawing. The flag then skips selection and extents, and the
+                                ' zoom is reported as failed below.
                                 bid = Doc.Database.GetObjectId(False, New Handle(CLng("&h" & mele.ChangedData.GraphObject.AcadHandle)), 0)
                                 sucess = True
                             Catch ex As Exception
@@ -282,7 +282,8 @@ Public Class UC_RedliningTree
                             If Not transact Is Nothing Then transact.Dispose()
                             If Not DocLock Is Nothing Then DocLock.Dispose()
                         End Try
-
+                        ' A missing handle is reported by the outer Catch, and no window is zoomed to.
+                        If Not sucess Then Throw New Exception("Element zu Handle '&H" & mele.ChangedData.GraphObject.AcadHandle & "' konnte nicht gefunden werden.")
                     Else
                         If TypeOf mele.ChangedData.GraphObject Is ISHGAttribute Then
                             Try
@@ -342,7 +343,8 @@ Public Class UC_RedliningTree
                                 End If
 
                             Catch ex As Exception
-
+                                ' The outer Catch reports it, and no window is zoomed to.
+                                Throw
                             Finally
                                 If Not transact Is Nothing Then transact.Dispose()
                                 If Not DocLock Is Nothing Then DocLock.Dispose()
@@ -530,10 +532,12 @@ Public Class UC_RedliningTree
             If bDrawingOK Then DrawChange(Doc, transact, tnode)
             lockMarkupLayer(Doc, transact)
             transact.Commit()
+            transact.Dispose()
             DocLock.Dispose()
         Catch ex As Exception
             ISHMessaging.MessageAdd("Fehler beim Darstellen von Änderungen", "ElementChanged_Mark", ex, ISHMessaging.MsgTypes.All, False, Nothing)
             If Not transact Is Nothing Then transact.Dispose()
+            If Not DocLock Is Nothing Then DocLock.Dispose()
             transact = Nothing
         Finally
             If ISHMessaging.MessagesErrOccured(lastID) Then ISHMessaging.MessagesShow(lastID, ISHMessaging.MsgTypes.All, Nothing, False, False, False)
@@ -571,12 +575,14 @@ Public Class UC_RedliningTree
             If bDrawingOK Then ExecuteChange(Doc, transact, tnode)
             lockMarkupLayer(Doc, transact)
             transact.Commit()
+            transact.Dispose()
             DocLock.Dispose()
 
 
         Catch ex As Exception
             ISHMessaging.MessageAdd("Es ist ein Fehler beim ausführen der Änderungen aufgetreten", "ElementChanged_Execute", ex, ISHMessaging.MsgTypes.All, False, Nothing)
             If Not transact Is Nothing Then transact.Dispose()
+            If Not DocLock Is Nothing Then DocLock.Dispose()
             transact = Nothing
         Finally
             If ISHMessaging.MessagesErrOccured(lastID) Then ISHMessaging.MessagesShow(lastID, ISHMessaging.MsgTypes.All, Nothing, False, False, False)
@@ -606,10 +612,12 @@ Public Class UC_RedliningTree
             If bDrawingOK Then DrawChange(Doc, transact, tele)
             lockMarkupLayer(Doc, transact)
             transact.Commit()
+            transact.Dispose()
             DocLock.Dispose()
         Catch ex As Exception
             ISHMessaging.MessageAdd("Fehler beim Darstellen von Änderungen", "ElementChanged_Mark", ex, ISHMessaging.MsgTypes.All, False, Nothing)
             If Not transact Is Nothing Then transact.Dispose()
+            If Not DocLock Is Nothing Then DocLock.Dispose()
             transact = Nothing
         Finally
             If ISHMessaging.MessagesErrOccured(lastID) Then ISHMessaging.MessagesShow(lastID, ISHMessaging.MsgTypes.All, Nothing, False, False, False)
@@ -641,12 +649,14 @@ Public Class UC_RedliningTree
             If bDrawingOK Then ExecuteChange(Doc, transact, tele)
             lockMarkupLayer(Doc, transact)
             transact.Commit()
+            transact.Dispose()
             DocLock.Dispose()
 
 
         Catch ex As Exception
             ISHMessaging.MessageAdd("Es ist ein Fehler beim ausführen der Änderungen aufgetreten", "ElementChanged_Execute", ex, ISHMessaging.MsgTypes.All, False, Nothing)
             If Not transact Is Nothing Then transact.Dispose()
+            If Not DocLock Is Nothing Then DocLock.Dispose()
             transact = Nothing
         Finally
             If ISHMessaging.MessagesErrOccured(lastID) Then ISHMessaging.MessagesShow(lastID, ISHMessaging.MsgTypes.All, Nothing, False, False, False)
@@ -692,10 +702,12 @@ Public Class UC_RedliningTree
             End If
             lockMarkupLayer(Doc, transact)
             transact.Commit()
+            transact.Dispose()
             DocLock.Dispose()
         Catch ex As Exception
             ISHMessaging.MessageAdd("Fehler beim Darstellen von Änderungen", "ElementChanged_Mark", ex, ISHMessaging.MsgTypes.All, False, Nothing)
             If Not transact Is Nothing Then transact.Dispose()
+            If Not DocLock Is Nothing Then DocLock.Dispose()
             transact = Nothing
         Finally
             If ISHMessaging.MessagesErrOccured(lastID) Then ISHMessaging.MessagesShow(lastID, ISHMessaging.MsgTypes.All, Nothing, False, False, False)
@@ -741,10 +753,12 @@ Public Class UC_RedliningTree
             End If
             lockMarkupLayer(Doc, transact)
             transact.Commit()
+            transact.Dispose()
             DocLock.Dispose()
         Catch ex As Exception
             ISHMessaging.MessageAdd("Fehler beim Darstellen von Änderungen", "ElementChanged_Mark", ex, ISHMessaging.MsgTypes.All, False, Nothing)
             If Not transact Is Nothing Then transact.Dispose()
+            If Not DocLock Is Nothing Then DocLock.Dispose()
             transact = Nothing
         Finally
             If ISHMessaging.MessagesErrOccured(lastID) Then ISHMessaging.MessagesShow(lastID, ISHMessaging.MsgTypes.All, Nothing, False, False, False)
@@ -916,10 +930,11 @@ Public Class UC_RedliningTree
                     ' A side database without a default drawing and without a document, used only
                     ' to read layer settings from the template.
                     Dim destdb As New Database(False, True)
+                    Dim tat As Transaction = Nothing
                     Try
                         destdb.ReadDwgFile(blkdwg, IO.FileShare.None, True, "")
                         Dim lids As New ObjectIdCollection
-                        Dim tat As Transaction = destdb.TransactionManager.StartTransaction
+                        tat = destdb.TransactionManager.StartTransaction
                         Dim layt As LayerTable = tat.GetObject(destdb.LayerTableId, OpenMode.ForRead)
                         If layt.Has(newitem.GraphObject.AcadLayer) Then
                             Dim lyr As LayerTableRecord = tat.GetObject(layt.Item(newitem.GraphObject.AcadLayer), OpenMode.ForRead)
@@ -935,6 +950,9 @@ Public Class UC_RedliningTree
                         destdb.CloseInput(True)
                     Catch ex As Exception
 
+                    Finally
+                        If Not tat Is Nothing Then tat.Dispose()
+                        destdb.Dispose()
                     End Try
                 Else
                     layid = layer.Id
@@ -1094,13 +1112,15 @@ Public Class UC_RedliningTree
                         Dim mrotRad2 As Double = (mrot - mrotdelta) / 180 * Math.PI
 
 
-                        ' The arc starts at a distance of one third of the extents' diagonal from
-                        ' the insertion point, along +X. _point2 and _point3 are that point
-                        ' rotated about the insertion point by mrotnew and NewRotation. Example: a
-                        ' diagonal of 30 gives radius 10 and a shaft width of 1.
-                        Dim _point1 As New Point3d(br.Position.X + bwidth / 3, br.Position.Y, 0)
-                        Dim _point2 As Point3d = _point1.TransformBy(_midmt)
-                        Dim _point3 As Point3d = _point1.TransformBy(_newmt)
+                        ' The arc lies at a distance of one third of the extents' diagonal from
+                        ' the insertion point. _point0 lies along +X; _point1, _point2 and _point3
+                        ' are that point rotated about the insertion point by OldRotation, mrotnew
+                        ' and NewRotation. Example: a diagonal of 30 gives radius 10 and a shaft
+                        ' width of 1.
+                        Dim _point0 As New Point3d(br.Position.X + bwidth / 3, br.Position.Y, 0)
+                        Dim _point1 As Point3d = _point0.TransformBy(_oldmt)
+                        Dim _point2 As Point3d = _point0.TransformBy(_midmt)
+                        Dim _point3 As Point3d = _point0.TransformBy(_newmt)
                         Dim _poly As New Polyline
 
 
@@ -1146,11 +1166,12 @@ Public Class UC_RedliningTree
                         Dim mrotRad2 As Double = (mrot - mrotdelta) / 180 * Math.PI
 
 
-                        ' For attributes, the arc starts beside the attribute's position but turns
-                        ' about the owning block's insertion point.
-                        Dim _point1 As New Point3d(myAttRef.Position.X + bwidth / 3, myAttRef.Position.Y, 0)
-                        Dim _point2 As Point3d = _point1.TransformBy(_midmt)
-                        Dim _point3 As Point3d = _point1.TransformBy(_newmt)
+                        ' For attributes, the arc's first point lies beside the attribute's
+                        ' position, and all three turn about the owning block's insertion point.
+                        Dim _point0 As New Point3d(myAttRef.Position.X + bwidth / 3, myAttRef.Position.Y, 0)
+                        Dim _point1 As Point3d = _point0.TransformBy(_oldmt)
+                        Dim _point2 As Point3d = _point0.TransformBy(_midmt)
+                        Dim _point3 As Point3d = _point0.TransformBy(_newmt)
                         Dim _poly As New Polyline
 
 
@@ -1282,11 +1303,13 @@ Public Class UC_RedliningTree
 
             lockMarkupLayer(Doc, transact)
             transact.Commit()
+            transact.Dispose()
             DocLock.Dispose()
 
         Catch ex As Exception
             ISHMessaging.MessageAdd("Fehler beim Zeichnen des Markuplayers.", "DrawLayer", ex, ISHMessaging.MsgTypes.All, False, Nothing)
             If Not transact Is Nothing Then transact.Dispose()
+            If Not DocLock Is Nothing Then DocLock.Dispose()
             transact = Nothing
         End Try
     End Sub
@@ -1299,8 +1322,8 @@ Public Class UC_RedliningTree
             Doc = Core.Application.DocumentManager.MdiActiveDocument
             Dim Database As Database = Doc.Database
             transact = Database.TransactionManager.StartTransaction
-            unlockMarkupLayer(Doc, transact)
             DocLock = Doc.LockDocument
+            unlockMarkupLayer(Doc, transact)
 
             Dim myLayer As ObjectId = ISHAcTools.createLayer(transact, Database, MarkupPraefix, 1, -1, 0, "", True, True, 0)
             Dim layerDef As LayerTableRecord = transact.GetObject(myLayer, OpenMode.ForWrite)
@@ -1312,11 +1335,13 @@ Public Class UC_RedliningTree
 
             lockMarkupLayer(Doc, transact)
             transact.Commit()
+            transact.Dispose()
             DocLock.Dispose()
 
         Catch ex As Exception
             ISHMessaging.MessageAdd("Fehler beim Zeichnen des Markuplayers.", "DrawLayer", ex, ISHMessaging.MsgTypes.All, False, Nothing)
             If Not transact Is Nothing Then transact.Dispose()
+            If Not DocLock Is Nothing Then DocLock.Dispose()
             transact = Nothing
         End Try
     End Sub
@@ -1400,7 +1425,7 @@ Public Class UC_RedliningTree
                 ' otherwise nothing is drawn for them.
                 If ISHAcTools.BlockExistsInDocument(ta, doc, grnode.BlockName) Then
                     Dim blkRec As BlockTableRecord = Nothing
-                    Dim blkid As ObjectId = ISHAcTools.BlockRefInsert(ta, doc, blkRec, grnode.BlockName, New Point3d(ms.X, ms.Y, ms.Z), tLayID, New Scale3d(ms.Scale, ms.Scale, ms.Scale), ms.Rotation, True, ISHMessaging.MsgTypes.All)
+                    Dim blkid As ObjectId = ISHAcTools.BlockRefInsert(ta, doc, blkRec, grnode.BlockName, New Point3d(ms.X, ms.Y, ms.Z), tLayID, New Scale3d(ms.Scale, ms.Scale, ms.Scale), ms.Rotation / 180 * Math.PI, True, ISHMessaging.MsgTypes.All)
                     Dim blk2 As BlockReference = ta.GetObject(blkid, OpenMode.ForWrite)
                 End If
 
@@ -1476,6 +1501,7 @@ Public Class UC_RedliningTree
                 End If
             Next
             tas.Commit()
+            tas.Dispose()
             DocLock.Dispose()                                       ' --- unlock the document
         Catch ex As Exception
             ISHMessaging.MessageAdd("Fehler beim Löschen Alter MArkUps", "DeleteOldMarkups", ex, ISHMessaging.MsgTypes.All, False, Nothing)

@@ -302,6 +302,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     Public Class Database
+        Implements IDisposable
         Friend Objects As New SortedDictionary(Of Long, DBObject)
         Private ReadOnly reserved As New HashSet(Of Long)
         Friend LayoutName As String = "Model"
@@ -404,6 +405,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
 
         Public Sub CloseInput(closeFile As Boolean)
+        End Sub
+
+        ''' <summary>The drawing was read whole, so no file is held.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         Private Shared Function HandleOf(el As XElement) As Long
