@@ -140,19 +140,19 @@ Public Class UC_RedliningTree
     Private Sub cmdReload_Click(sender As Object, e As EventArgs) Handles cmdReload.Click
         ReloadRedlining()
     End Sub
-    Private Sub MarkElAsSolved(e As Object, sender As Object)
+    Private Sub MarkElAsSolved(sender As Object, e As Object)
 
         Dim na As MarkupHeaderNode = uc_Markup.SelectedTreeNode
         ' Writes state "REVIEW" for the selected header.
         DBLayer.UpdateHeaderState(ds, na.Uid, "REVIEW", 0)
     End Sub
-    Private Sub UploadToCloud(e As Object, sender As Object)
+    Private Sub UploadToCloud(sender As Object, e As Object)
 
         Dim na As MarkupHeaderNode = uc_Markup.SelectedTreeNode
         ' Uploads under the fixed name "Markup abgeschlossen", with the header's description.
         CloudUpload(na.Uid, "Markup abgeschlossen", na.Description)
     End Sub
-    Private Sub Zoom2Element(e As Object, sender As Object)
+    Private Sub Zoom2Element(sender As Object, e As Object)
         ' Remembers the current message position, so the Finally block only shows errors raised
         ' during this call.
         Dim lastID As Long = ISHMessaging.MessagesLastID(ISHMessaging.MsgTypes.All)
@@ -458,7 +458,7 @@ Public Class UC_RedliningTree
     ''' The drawing name is taken from the first child. An empty folder or a differently typed child
     ''' leaves it empty, which makes GetDrawing ask about using the current drawing.
     ''' </summary>
-    Private Sub DrawMarkupFolder(e As Object, sender As Object)
+    Private Sub DrawMarkupFolder(sender As Object, e As Object)
         Try
             Dim tFolder As MarkupFolderNode = uc_Markup.SelectedTreeNode
             Dim bDrawingOK As Boolean = True
@@ -476,7 +476,7 @@ Public Class UC_RedliningTree
 
         End Try
     End Sub
-    Private Sub DrawMarkupElement(e As Object, sender As Object)
+    Private Sub DrawMarkupElement(sender As Object, e As Object)
         Try
             Dim tele As MarkupElementNode = uc_Markup.SelectedTreeNode
             Dim bDrawingOK As Boolean = True
@@ -499,7 +499,7 @@ Public Class UC_RedliningTree
     ''' The markup layers are unlocked and relocked, and the transaction committed, even when
     ''' GetDrawing declines; only drawing the change is skipped.
     ''' </summary>
-    Private Sub ElementChanged_Mark(e As Object, sender As Object)
+    Private Sub ElementChanged_Mark(sender As Object, e As Object)
         Dim transact As Transaction = Nothing
         Dim Doc As Document
         Dim DocLock As DocumentLock = Nothing
@@ -543,7 +543,7 @@ Public Class UC_RedliningTree
             If ISHMessaging.MessagesErrOccured(lastID) Then ISHMessaging.MessagesShow(lastID, ISHMessaging.MsgTypes.All, Nothing, False, False, False)
         End Try
     End Sub
-    Private Sub ElementChanged_Execute(e As Object, sender As Object)
+    Private Sub ElementChanged_Execute(sender As Object, e As Object)
         Dim transact As Transaction = Nothing
         Dim Doc As Document
         Dim DocLock As DocumentLock = Nothing
@@ -588,7 +588,7 @@ Public Class UC_RedliningTree
             If ISHMessaging.MessagesErrOccured(lastID) Then ISHMessaging.MessagesShow(lastID, ISHMessaging.MsgTypes.All, Nothing, False, False, False)
         End Try
     End Sub
-    Private Sub ElementNew_Mark(e As Object, sender As Object)
+    Private Sub ElementNew_Mark(sender As Object, e As Object)
         Dim transact As Transaction = Nothing
         Dim Doc As Document
         Dim DocLock As DocumentLock = Nothing
@@ -623,7 +623,7 @@ Public Class UC_RedliningTree
             If ISHMessaging.MessagesErrOccured(lastID) Then ISHMessaging.MessagesShow(lastID, ISHMessaging.MsgTypes.All, Nothing, False, False, False)
         End Try
     End Sub
-    Private Sub ElementNew_Execute(e As Object, sender As Object)
+    Private Sub ElementNew_Execute(sender As Object, e As Object)
         Dim transact As Transaction = Nothing
         Dim Doc As Document
         Dim DocLock As DocumentLock = Nothing
@@ -667,7 +667,7 @@ Public Class UC_RedliningTree
     ''' Previews every child in one transaction. The drawing name comes from the first child only,
     ''' so all children are assumed to belong to that drawing.
     ''' </summary>
-    Private Sub FolderChanged_Mark(e As Object, sender As Object)
+    Private Sub FolderChanged_Mark(sender As Object, e As Object)
         Dim transact As Transaction = Nothing
         Dim Doc As Document
         Dim DocLock As DocumentLock = Nothing
@@ -718,7 +718,7 @@ Public Class UC_RedliningTree
     ''' All children are executed in one transaction and committed together. ExecuteChange records
     ''' its own errors, so a failing child is reported and the rest are still committed.
     ''' </summary>
-    Private Sub FolderChanged_Execute(e As Object, sender As Object)
+    Private Sub FolderChanged_Execute(sender As Object, e As Object)
         Dim transact As Transaction = Nothing
         Dim Doc As Document
         Dim DocLock As DocumentLock = Nothing
@@ -1533,7 +1533,7 @@ Public Class UC_RedliningTree
         If chk_ZoomOnSelect.Checked Then
             If TypeOf uc_Markup.SelectedTreeNode Is MarkupElementChangeNode OrElse
                 TypeOf uc_Markup.SelectedTreeNode Is MarkupElementNewItemNode Then
-                Zoom2Element(e, sender)
+                Zoom2Element(sender, e)
             End If
         End If
     End Sub
