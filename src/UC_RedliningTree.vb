@@ -296,7 +296,6 @@ Public Class UC_RedliningTree
                                 ' the drawing.
                                 Dim atref As AttributeReference = transact.GetObject(Doc.Database.GetObjectId(False, New Handle(CLng("&h" & mele.ChangedData.GraphObject.AcadHandle)), 0), OpenMode.ForWrite)
                                 Dim br As BlockReference = transact.GetObject(atref.OwnerId, OpenMode.ForRead)
-                                Dim att As ISHGAttribute = mele.ChangedData.GraphObject
                                 If Not br Is Nothing Then
                                     If TypeOf br Is BlockReference Then
                                         If mele.ChangedData.NewRotation = mele.ChangedData.OldRotation Then
@@ -304,8 +303,6 @@ Public Class UC_RedliningTree
                                             Dim max = br.GeometricExtents.MaxPoint
                                             zoomsize = mMath.GetDist2d(mele.ChangedData.OldPosition, mele.ChangedData.NewPosition) * 2
 
-                                            Dim mywidth As Double = max.X - min.X
-                                            Dim myheight As Double = max.Y - min.Y
                                             ' Old and new attribute positions are relative to the
                                             ' block, so the block position is added to both before
                                             ' taking the midpoint. Example: block at (100,50), old
@@ -314,18 +311,6 @@ Public Class UC_RedliningTree
                                             Dim myX = (br.Position.X + mele.ChangedData.OldPosition.X + (br.Position.X + mele.ChangedData.NewPosition.X)) / 2
                                             Dim myY = (br.Position.Y + mele.ChangedData.OldPosition.Y + (br.Position.Y + mele.ChangedData.NewPosition.Y)) / 2
                                             cen = New Point3d(myX, myY, 0)
-
-
-                                            Dim ISHPoint1 As Point2d = mMath.ISHPnt2P2D(mele.ChangedData.OldPosition)
-                                            ISHPoint1 = New Point2d(ISHPoint1.X + br.Position.X, ISHPoint1.Y + br.Position.Y)
-                                            Dim ISHPoint2 As Point2d = mMath.ISHPnt2P2D(mele.ChangedData.NewPosition)
-                                            ISHPoint2 = New Point2d(ISHPoint2.X + br.Position.X, ISHPoint2.Y + br.Position.Y)
-
-                                            Dim mx = (ISHPoint1.X + ISHPoint2.X) / 2
-                                            Dim midY = (ISHPoint1.Y + ISHPoint2.Y) / 2
-
-                                            Debug.Print("")
-
 
                                         Else
                                             ' If the rotation changed, the view centres on the
@@ -381,8 +366,7 @@ Public Class UC_RedliningTree
                 End If
 
 
-                Dim ed As DocumentCollection = Core.Application.DocumentManager
-                Dim curdoc As Autodesk.AutoCAD.Interop.AcadDocument = AcadVersionSpecific.getAcadDocCOM(ed.MdiActiveDocument, True)
+                Dim curdoc As Autodesk.AutoCAD.Interop.AcadDocument = AcadVersionSpecific.getAcadDocCOM(Core.Application.DocumentManager.MdiActiveDocument, True)
 
                 ' ZoomWindow acts on the active layout. Switching to Model makes the model-space
                 ' coordinates computed above apply.
