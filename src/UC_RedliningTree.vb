@@ -787,7 +787,6 @@ Public Class UC_RedliningTree
                     ElseIf TypeOf mdn.ChangedData.GraphObject Is ISHGAttribute Then  'Attribut
                         Dim atref As AttributeReference = ta.GetObject(doc.Database.GetObjectId(False, New Handle(CLng("&h" & mdn.ChangedData.GraphObject.AcadHandle)), 0), OpenMode.ForWrite)
                         Dim br As BlockReference = ta.GetObject(atref.OwnerId, OpenMode.ForRead)
-                        Dim att As ISHGAttribute = mdn.ChangedData.GraphObject
                         If Not br Is Nothing Then
                             If TypeOf br Is BlockReference Then
                                 ' Attribute moves use the stored delta (New minus Old), not an
@@ -837,7 +836,6 @@ Public Class UC_RedliningTree
                     ElseIf TypeOf mdn.ChangedData.GraphObject Is ISHGAttribute Then
                         Dim atref As AttributeReference = ta.GetObject(doc.Database.GetObjectId(False, New Handle(CLng("&h" & mdn.ChangedData.GraphObject.AcadHandle)), 0), OpenMode.ForWrite)
                         Dim br As BlockReference = ta.GetObject(atref.OwnerId, OpenMode.ForRead)
-                        Dim att As ISHGAttribute = mdn.ChangedData.GraphObject
                         If Not br Is Nothing Then
                             If TypeOf br Is BlockReference Then
                                 Dim mt As New Matrix3d
@@ -917,7 +915,6 @@ Public Class UC_RedliningTree
                     Dim tat As Transaction = Nothing
                     Try
                         destdb.ReadDwgFile(blkdwg, IO.FileShare.None, True, "")
-                        Dim lids As New ObjectIdCollection
                         tat = destdb.TransactionManager.StartTransaction
                         Dim layt As LayerTable = tat.GetObject(destdb.LayerTableId, OpenMode.ForRead)
                         If layt.Has(newitem.GraphObject.AcadLayer) Then
@@ -1410,7 +1407,6 @@ Public Class UC_RedliningTree
                 If ISHAcTools.BlockExistsInDocument(ta, doc, grnode.BlockName) Then
                     Dim blkRec As BlockTableRecord = Nothing
                     Dim blkid As ObjectId = ISHAcTools.BlockRefInsert(ta, doc, blkRec, grnode.BlockName, New Point3d(ms.X, ms.Y, ms.Z), tLayID, New Scale3d(ms.Scale, ms.Scale, ms.Scale), ms.Rotation / 180 * Math.PI, True, ISHMessaging.MsgTypes.All)
-                    Dim blk2 As BlockReference = ta.GetObject(blkid, OpenMode.ForWrite)
                 End If
 
             End If
@@ -1460,13 +1456,11 @@ Public Class UC_RedliningTree
     ''' transaction is disposed without Commit, so nothing is erased.
     ''' </summary>
     Public Shared Sub DeleteOldMarkups(ByVal doc As Document)
-        Dim curDoc As Document
         Dim tas As Transaction = Nothing
         Dim DocLock As DocumentLock = Nothing
         Try
-            curDoc = doc
-            tas = curDoc.Database.TransactionManager.StartTransaction
-            DocLock = curDoc.LockDocument
+            tas = doc.Database.TransactionManager.StartTransaction
+            DocLock = doc.LockDocument
             unlockMarkupLayer(doc, tas)
             Dim sset As SelectionSet = ISHAcTools.getSelectionSet(doc.Editor, MarkupPraefix & "*", False, False, "")
             If Not sset Is Nothing AndAlso sset.Count > 0 Then
