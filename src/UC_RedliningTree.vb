@@ -216,7 +216,7 @@ Public Class UC_RedliningTree
                     End If
 
                 ElseIf TypeOf uc_Markup.SelectedTreeNode Is MarkupElementChangeNode Then
-                    Dim mele As MarkupElementChangeNode = (CType(uc_Markup.SelectedTreeNode, MarkupElementChangeNode))
+                    Dim mele As MarkupElementChangeNode = CType(uc_Markup.SelectedTreeNode, MarkupElementChangeNode)
                     If mele.ChangedData.PropertyName <> String.Empty Then
                         transact = Nothing
                         Doc = Nothing
@@ -1027,7 +1027,7 @@ Public Class UC_RedliningTree
                         blk.AppendEntity(hpl1)
                         ta.AddNewlyCreatedDBObject(hpl1, True)
                     ElseIf TypeOf CType(tDrawNode, MarkupElementChangeNode).ChangedData.GraphObject Is ISHGAttribute Then
-                        Dim myHandle As New Handle(CLng("&h" & CType(CType(tDrawNode, MarkupElementChangeNode).ChangedData.GraphObject, ISH.ISH2DEngine.ISHGraphObjects.ISHGBase).AcadHandle))
+                        Dim myHandle As New Handle(CLng("&h" & CType(tDrawNode, MarkupElementChangeNode).ChangedData.GraphObject.AcadHandle))
                         Dim myId As ObjectId = doc.Database.GetObjectId(False, myHandle, 0)
                         Dim myAttRef As AttributeReference = ta.GetObject(myId, OpenMode.ForRead)
                         Dim myBlk As BlockReference = ta.GetObject(myAttRef.OwnerId, OpenMode.ForRead)
@@ -1079,17 +1079,17 @@ Public Class UC_RedliningTree
                         ' a shaft width of 1 and a head that starts at 3.
                         Dim _height As Double = bwidth / 30
 
-                        Dim _oldmt As Matrix3d = Matrix3d.Rotation((CType(tDrawNode, MarkupElementChangeNode).ChangedData.OldRotation) / 180 * Math.PI, New Vector3d(0, 0, 1), br.Position)
-                        Dim _newmt As Matrix3d = Matrix3d.Rotation((CType(tDrawNode, MarkupElementChangeNode).ChangedData.NewRotation) / 180 * Math.PI, New Vector3d(0, 0, 1), br.Position)
-                        Dim mrot As Double = (CType(tDrawNode, MarkupElementChangeNode).ChangedData.NewRotation - CType(tDrawNode, MarkupElementChangeNode).ChangedData.OldRotation)
+                        Dim _oldmt As Matrix3d = Matrix3d.Rotation(CType(tDrawNode, MarkupElementChangeNode).ChangedData.OldRotation / 180 * Math.PI, New Vector3d(0, 0, 1), br.Position)
+                        Dim _newmt As Matrix3d = Matrix3d.Rotation(CType(tDrawNode, MarkupElementChangeNode).ChangedData.NewRotation / 180 * Math.PI, New Vector3d(0, 0, 1), br.Position)
+                        Dim mrot As Double = CType(tDrawNode, MarkupElementChangeNode).ChangedData.NewRotation - CType(tDrawNode, MarkupElementChangeNode).ChangedData.OldRotation
                         ' mrotnew lies 75% of the way from OldRotation to NewRotation, and
                         ' mrotdelta is that 75% share of the difference. Example: old 10 and new
                         ' 90 give mrot 80, mrotnew 70 and mrotdelta 60, so the two arc segments
                         ' span 60° and 20°.
                         Dim mrotnew As Double = CType(tDrawNode, MarkupElementChangeNode).ChangedData.OldRotation + ((CType(tDrawNode, MarkupElementChangeNode).ChangedData.NewRotation - CType(tDrawNode, MarkupElementChangeNode).ChangedData.OldRotation) * 0.75)
                         Dim mrotdelta As Double = mrotnew - CType(tDrawNode, MarkupElementChangeNode).ChangedData.OldRotation
-                        Dim _midmt As Matrix3d = Matrix3d.Rotation((mrotnew) / 180 * Math.PI, New Vector3d(0, 0, 1), br.Position)
-                        Dim mrotRad1 As Double = (mrotdelta) / 180 * Math.PI
+                        Dim _midmt As Matrix3d = Matrix3d.Rotation(mrotnew / 180 * Math.PI, New Vector3d(0, 0, 1), br.Position)
+                        Dim mrotRad1 As Double = mrotdelta / 180 * Math.PI
                         Dim mrotRad2 As Double = (mrot - mrotdelta) / 180 * Math.PI
 
 
@@ -1119,7 +1119,7 @@ Public Class UC_RedliningTree
 
                     ElseIf TypeOf CType(tDrawNode, MarkupElementChangeNode).ChangedData.GraphObject Is ISHGAttribute Then
 
-                        Dim myHandle As New Handle(CLng("&h" & CType(CType(tDrawNode, MarkupElementChangeNode).ChangedData.GraphObject, ISH.ISH2DEngine.ISHGraphObjects.ISHGBase).AcadHandle))
+                        Dim myHandle As New Handle(CLng("&h" & CType(tDrawNode, MarkupElementChangeNode).ChangedData.GraphObject.AcadHandle))
                         Dim myId As ObjectId = doc.Database.GetObjectId(False, myHandle, 0)
                         Dim myAttRef As AttributeReference = ta.GetObject(myId, OpenMode.ForRead)
                         Dim myBlk As BlockReference = ta.GetObject(myAttRef.OwnerId, OpenMode.ForRead)
@@ -1137,13 +1137,13 @@ Public Class UC_RedliningTree
 
                         Dim _height As Double = bwidth / 30
 
-                        Dim _oldmt As Matrix3d = Matrix3d.Rotation((CType(tDrawNode, MarkupElementChangeNode).ChangedData.OldRotation) / 180 * Math.PI, New Vector3d(0, 0, 1), myBlk.Position)
-                        Dim _newmt As Matrix3d = Matrix3d.Rotation((CType(tDrawNode, MarkupElementChangeNode).ChangedData.NewRotation) / 180 * Math.PI, New Vector3d(0, 0, 1), myBlk.Position)
-                        Dim mrot As Double = (CType(tDrawNode, MarkupElementChangeNode).ChangedData.NewRotation - CType(tDrawNode, MarkupElementChangeNode).ChangedData.OldRotation)
+                        Dim _oldmt As Matrix3d = Matrix3d.Rotation(CType(tDrawNode, MarkupElementChangeNode).ChangedData.OldRotation / 180 * Math.PI, New Vector3d(0, 0, 1), myBlk.Position)
+                        Dim _newmt As Matrix3d = Matrix3d.Rotation(CType(tDrawNode, MarkupElementChangeNode).ChangedData.NewRotation / 180 * Math.PI, New Vector3d(0, 0, 1), myBlk.Position)
+                        Dim mrot As Double = CType(tDrawNode, MarkupElementChangeNode).ChangedData.NewRotation - CType(tDrawNode, MarkupElementChangeNode).ChangedData.OldRotation
                         Dim mrotnew As Double = CType(tDrawNode, MarkupElementChangeNode).ChangedData.OldRotation + ((CType(tDrawNode, MarkupElementChangeNode).ChangedData.NewRotation - CType(tDrawNode, MarkupElementChangeNode).ChangedData.OldRotation) * 0.75)
                         Dim mrotdelta As Double = mrotnew - CType(tDrawNode, MarkupElementChangeNode).ChangedData.OldRotation
-                        Dim _midmt As Matrix3d = Matrix3d.Rotation((mrotnew) / 180 * Math.PI, New Vector3d(0, 0, 1), myBlk.Position)
-                        Dim mrotRad1 As Double = (mrotdelta) / 180 * Math.PI
+                        Dim _midmt As Matrix3d = Matrix3d.Rotation(mrotnew / 180 * Math.PI, New Vector3d(0, 0, 1), myBlk.Position)
+                        Dim mrotRad1 As Double = mrotdelta / 180 * Math.PI
                         Dim mrotRad2 As Double = (mrot - mrotdelta) / 180 * Math.PI
 
 
