@@ -911,12 +911,12 @@ Public Class UC_RedliningTree
                 If layer Is Nothing Then
                     ' A side database without a default drawing and without a document, used only
                     ' to read layer settings from the template.
-                    Dim destdb As New Database(False, True)
+                    Dim templatedb As New Database(False, True)
                     Dim tat As Transaction = Nothing
                     Try
-                        destdb.ReadDwgFile(blkdwg, IO.FileShare.None, True, "")
-                        tat = destdb.TransactionManager.StartTransaction
-                        Dim layt As LayerTable = tat.GetObject(destdb.LayerTableId, OpenMode.ForRead)
+                        templatedb.ReadDwgFile(blkdwg, IO.FileShare.None, True, "")
+                        tat = templatedb.TransactionManager.StartTransaction
+                        Dim layt As LayerTable = tat.GetObject(templatedb.LayerTableId, OpenMode.ForRead)
                         If layt.Has(newitem.GraphObject.AcadLayer) Then
                             Dim lyr As LayerTableRecord = tat.GetObject(layt.Item(newitem.GraphObject.AcadLayer), OpenMode.ForRead)
                             Dim lto As LayerTableRecord = ta.GetObject(ISHAcTools.createLayer(ta, doc.Database, newitem.GraphObject.AcadLayer, 7, -1, 0, "", True, True, 0), OpenMode.ForWrite)
@@ -928,12 +928,12 @@ Public Class UC_RedliningTree
                         tat.Dispose()
                         ' CloseInput(True) loads everything and releases the template file. The
                         ' template transaction is disposed without Commit because it only read.
-                        destdb.CloseInput(True)
+                        templatedb.CloseInput(True)
                     Catch ex As Exception
 
                     Finally
                         If Not tat Is Nothing Then tat.Dispose()
-                        destdb.Dispose()
+                        templatedb.Dispose()
                     End Try
                 Else
                     layid = layer.Id
