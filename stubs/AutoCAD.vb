@@ -2,7 +2,7 @@
 ' It keeps each drawing in memory (layers, block definitions and model-space entities, each with a
 ' hex handle), reads drawings from its own plain XML form (see README), undoes what a transaction
 ' did when it is disposed without Commit, refuses to open an entity on a locked layer for write,
-' and computes placements and extents, so that the plug-in's jobs leave real results.
+' and computes placements and extents, so that what the plug-in does leaves real results.
 ' Only what the plug-in, the other stubs, the example and the tests call.
 Imports System.Xml.Linq
 Imports Autodesk.AutoCAD.Colors

@@ -1,6 +1,6 @@
-' ISH library replacements: small working stand-ins, written from their callers, for the maker's
-' message log, graph objects, property service, document type and SQL Server data source (SQL
-' Server can't be had: the data source opens the SQLite file named by "Data Source").
+' ISH library replacements: small working stand-ins for the maker's message log, graph objects,
+' property service, document type and SQL Server data source (SQL Server can't be had: the data
+' source opens the SQLite file named by "Data Source").
 Imports System.Xml
 Imports System.Xml.Schema
 Imports System.Xml.Serialization

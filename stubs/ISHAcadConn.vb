@@ -1,6 +1,6 @@
 ' ISH.ISHAcadConn replacement: a small working stand-in for the maker's AutoCAD helper library,
-' written from its callers and working on the AutoCAD stand-in. Flags that this replacement does
-' not model are accepted as the plug-in passes them and left unused.
+' working on the AutoCAD stand-in. Flags that this replacement does not model are accepted as the
+' plug-in passes them and left unused.
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.Colors
 Imports Autodesk.AutoCAD.DatabaseServices

@@ -1,6 +1,6 @@
-' Markup.Core replacement: a small working stand-in, written from its callers, for the markup tree,
-' its nodes and the data layer on T_MARKUP_HEADER and T_MARKUP_LAYER. A layer's DATA is the
-' XmlSerializer form of a list of graph objects, of MarkupChange or of MarkupNewItem (README).
+' Markup.Core replacement: a small working stand-in for the markup tree, its nodes and the data
+' layer on T_MARKUP_HEADER and T_MARKUP_LAYER. A layer's DATA is the XmlSerializer form of a list
+' of graph objects, of MarkupChange or of MarkupNewItem (README).
 Imports System.Xml.Serialization
 Imports ISH.ISH2DEngine.ISHGraphObjects
 Imports ISH.ISHGeometrics

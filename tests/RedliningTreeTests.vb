@@ -6,7 +6,7 @@ Imports ISH.ISHAcadConn
 Imports ISH.ISHGeometrics
 Imports Markup.Core
 
-''' <summary>One test a job of UC_RedliningTree, driven through its buttons, tree and menus.</summary>
+''' <summary>UC_RedliningTree, driven through its buttons, tree and menus as a user does.</summary>
 Public Class RedliningTreeTests
     Private Shared Function Pt(x As Double, y As Double) As ISHPoint
         Return New ISHPoint With {.X = x, .Y = y}
@@ -311,7 +311,7 @@ Public Class RedliningTreeTests
             Assert.Contains("Das Markup existiert bereits!", seen(1))
         End Using
     End Sub
-    ' The rules and error paths that the jobs rest on.
+    ' Rules and error paths.
 
     <Fact>
     Public Sub AddHeaders_StopsAtTheFirstExistingUid()
